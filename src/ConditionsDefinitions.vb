@@ -640,3 +640,14 @@ Public Class PropertiesEqualsCondtion(Of T As IEquatable(Of T))
 End Class
 
 #End Region
+
+Public Module ConditionsDefinitions
+    ''' <summary>
+    ''' OperandCondition combines these bitwise, so UNMET is zero and MET is not.
+    ''' </summary>
+    Public Enum CONDITIONSTATUS As UInteger
+        UNMET = 0
+        MET = 1
+        TIMEOUT = 2
+    End Enum
+End Module
