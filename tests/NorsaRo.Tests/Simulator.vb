@@ -18,13 +18,13 @@ Public Module Simulator
     Public Sub Start()
         If started Then Return
         started = True
-        IO.Directory.SetCurrentDirectory(AppDomain.CurrentDomain.BaseDirectory)
         GlobalDataManager.ControlsConfig = ControlsConfig
         GlobalDataManager.DeviceConfig = DeviceConfig
         NorsaRo.PredictiveModels.PredictivePressureLookupTables.InitializeTables()
-        Register(PLCREQUESTTYPE.GET_CONFIG, New RP_GetConfig(DeviceConfig, Slots(DeviceConfig), 0UI, ControlsConfig, Slots(ControlsConfig)))
-        Register(PLCREQUESTTYPE.GET_STATUS, New RP_SystemStatus() With {.DevicePropertyValues = Slots(DeviceConfig),
-                 .GaugeValues = Slots(0UI), .ControlsValues = Slots(ControlsConfig)})
+        ' One empty slot per configured bit: both words set twelve, and no gauge is configured.
+        Register(PLCREQUESTTYPE.GET_CONFIG, New RP_GetConfig(DeviceConfig, New String(11) {}, 0UI, ControlsConfig, New String(11) {}))
+        Register(PLCREQUESTTYPE.GET_STATUS, New RP_SystemStatus() With {.DevicePropertyValues = New String(11) {},
+                 .GaugeValues = {}, .ControlsValues = New String(11) {}})
         Register(PLCREQUESTTYPE.ON_OFF, New RP_OnOff)
         Register(PLCREQUESTTYPE.CONTROL_CONFIG, New RP_ControlConfig)
         Register(PLCREQUESTTYPE.GET_SERVICE_INFO, New RP_GetService)
@@ -40,17 +40,6 @@ Public Module Simulator
         GlobalDataManager.AddProccessor(type, processor)
         DemoServerManager.RegisterProcess(type, processor)
     End Sub
-
-    ''' <summary>
-    ''' One empty slot per configured bit, as the start-up gives each reply.
-    ''' </summary>
-    Private Function Slots(config As UInteger) As String()
-        Dim count As Integer = 0
-        For bit As Integer = 0 To 31
-            If (config >> bit And 1UI) <> 0 Then count += 1
-        Next
-        Return New String(count - 1) {}
-    End Function
 
     Public Function Request(type As PLCREQUESTTYPE, Optional payload As String = "") As String
         Return GlobalDataManager.GlobalProcessors(type).ProcessDataString(payload)
