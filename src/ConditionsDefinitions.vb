@@ -477,7 +477,7 @@ Public Class ValueEqualsCondition(Of T)
             Return _checkedValue
         End Get
         Set(ByVal value As T)
-            If Not _checkedValue.Equals(value) Then
+            If Not Object.Equals(_checkedValue, value) Then
                 _checkedValue = value
                 PropertyChange(NameOf(CheckedValue))
             End If
@@ -495,7 +495,7 @@ Public Class ValueEqualsCondition(Of T)
         ' A missing value maps to TIMEOUT. For a value-type T, retVal is never Nothing.
         If retVal Is Nothing Then
             ConditionReached = CONDITIONSTATUS.TIMEOUT
-        ElseIf CheckedValue.Equals(retVal) Then
+        ElseIf Object.Equals(CheckedValue, retVal) Then
             ConditionReached = CONDITIONSTATUS.MET
         Else
             ConditionReached = CONDITIONSTATUS.UNMET
@@ -598,8 +598,9 @@ Public Class PropertiesEqualsCondtion(Of T As IEquatable(Of T))
 
     Public Overridable Sub BindSourceValue(obj As INotifyPropertyChanged, propName As String, Optional valueConverter As IValueConverter = Nothing,
                                     Optional parameter As Object = Nothing)
-        ' Detaches from the previously bound source before rebinding.
-        PropertyChangedEventManager.RemoveHandler(sourceObject, AddressOf PropertyHandler, propName)
+        ' Detaches from the previously bound source, under the name it was bound with, before
+        ' rebinding.
+        If sourcePropertyData IsNot Nothing Then PropertyChangedEventManager.RemoveHandler(sourceObject, AddressOf PropertyHandler, sourcePropertyData.Name)
 
         sourceConverter = valueConverter
         sourceConverterParam = parameter
@@ -615,7 +616,7 @@ Public Class PropertiesEqualsCondtion(Of T As IEquatable(Of T))
 
     Public Overridable Sub BindTargetValue(obj As INotifyPropertyChanged, propName As String, Optional valueConverter As IValueConverter = Nothing,
                                     Optional parameter As Object = Nothing)
-        PropertyChangedEventManager.RemoveHandler(targetObject, AddressOf PropertyHandler, propName)
+        If targetPropertyData IsNot Nothing Then PropertyChangedEventManager.RemoveHandler(targetObject, AddressOf PropertyHandler, targetPropertyData.Name)
 
         targetConverter = valueConverter
         targetConverterParam = parameter

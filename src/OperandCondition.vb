@@ -28,12 +28,12 @@ Public Class OperandCondition
         Dim i As Integer = 0
         Dim subCheckResult As New List(Of Boolean) 'List filled with ongoing status after each value if combined with the other checks using the appropriate operator
         While i < valueChecks.Count
-            ' O_AND folds child i into the running group. O_OR closes the group and seeds the next
-            ' group with child i+1. O_END folds child i and closes the group. A group that is
-            ' never closed is not counted.
+            ' O_AND folds child i into the running group. O_OR folds child i, closes the group and
+            ' seeds the next group with child i+1. O_END folds child i and closes the group. A
+            ' group that is never closed is not counted.
             Select Case operands(i)
                 Case OperandDefinitions.Operands.O_OR
-                    subCheckResult.Add(CBool(currentStatus)) 'Store result of first sub range
+                    subCheckResult.Add(CBool(currentStatus And valueChecks(i).ConditionReached)) 'Store result of first sub range
 
                     If (i + 1) < valueChecks.Count Then
                         'Get status of next condition as start for comparing with next set of conditions
