@@ -18,7 +18,7 @@ Public Class PurgeToggle
     End Function
     Public Sub New()
         If (GlobalDataManager.ControlsConfig And CONTROLSCONFIGURATION.PRESSURE_CONTROL) Then pControl = GlobalDataManager.GlobalSetpoints(CONTROLSDEFINITIONS.PRESSURE_CONTROL)
-        If (GlobalDataManager.ControlsConfig And CONTROLSCONFIGURATION.VENT_BUTTON) Then vButton = GlobalDataManager.GlobalButtons(CONTROLSDEFINITIONS.PURGE_BUTTON)
+        If (GlobalDataManager.ControlsConfig And CONTROLSCONFIGURATION.PURGE_BUTTON) Then vButton = GlobalDataManager.GlobalButtons(CONTROLSDEFINITIONS.PURGE_BUTTON)
     End Sub
     Public Overrides Sub Update(Optional param As Object = Nothing)
         ' If pControl is Nothing, the null-propagated IsOn reads as False and control falls to the
@@ -143,6 +143,10 @@ End Class
 ''' </summary>
 Public Class TurboToggle
     Inherits GateValveToggle
+    Public Shared Shadows Function GenerateCreator() As DLogicCreator
+        Return If(GlobalDataManager.ControlsConfig,
+        New DeviceLogicCreator(Of TurboToggle)(), Nothing)
+    End Function
 End Class
 Public Class ChillerPumpToggle
     Inherits ATogglableDevice

@@ -171,7 +171,7 @@ Public Module GlobalDataManager
     ''' <summary>
     ''' Same rule as AddButton: a repeated key throws before OnDeviceAdded is raised.
     ''' </summary>
-    Public Sub AddDevice(uId As PLCDefinitions.CONTROLSDEFINITIONS, dev As Device)
+    Public Sub AddDevice(uId As PLCDefinitions.DEVICEDEFINITIONS, dev As Device)
         GlobalDevices.Add(uId, dev)
         RaiseEvent OnDeviceAdded(dev)
     End Sub

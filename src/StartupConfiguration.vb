@@ -99,7 +99,7 @@ Module StartupConfiguration
 							New String() {"Foreline Valve", "Foreline Valve Cycles", "Turbo Cooler", "Turbo Rough Pressure (Torr)", "Pump Speed (Hz)", "Motor Temp (~C)",
 											"Varying Temp (~C)", "Controller Temp (~C)", "Motor Status", "Current Draw (Amps)", "Pump Op Hours", "Service Date", "Error Code"},
 						  New String() {"Closed", "0", "Off", "2.53e3", "0", "0", "0", "0", "0", "0.00", "0", "11/2025", "0"},
-						  GateValveToggle.GenerateCreator())
+						  TurboToggle.GenerateCreator())
 		BuildValveRecipe(DEVICEDEFINITIONS.PURGE_VALVE, "PURGE VALVE",
 						 New String() {"Valve Angle (~)"},
 						 New String() {"0"}, PurgeToggle.GenerateCreator())
