@@ -119,12 +119,12 @@ Public MustInherit Class ASetpointTimePredictiveModel
         ' A ramp of 0 means no ramp limit. Otherwise the result is the slower of the physical
         ' estimate and |target - start| / Ramp minutes. Example: a 30 change at 10 per minute
         ' takes 3 min, so a 5 min base estimate stays 5 min. When the base estimate is
-        ' unreachable, the ramp time alone is used.
+        ' unreachable, no ramp makes it reachable.
         If shadowSetpoint.Ramp = 0 Then
             EstimatedTime = baseEstimatedTime
         Else
             If baseEstimatedTime = TimeSpan.MaxValue Then
-                EstimatedTime = TimeSpan.FromMinutes(System.Math.Abs((targetValue - StartValue) / shadowSetpoint.Ramp))
+                EstimatedTime = baseEstimatedTime
             Else
                 EstimatedTime = TimeSpan.FromMinutes(System.Math.Max(baseEstimatedTime.TotalMinutes, System.Math.Abs((targetValue - StartValue) / shadowSetpoint.Ramp)))
             End If

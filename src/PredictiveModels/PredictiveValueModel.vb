@@ -77,7 +77,7 @@ End Class
 ''' passes the ramped hardware setpoint.
 ''' </summary>
 Public MustInherit Class ASetpointValuePredictiveModel
-    Inherits ATimePredictiveModel
+    Inherits AValuePredictiveModel
     Protected shadowSetpoint As SPControl
 
     Protected MustOverride Function GeneratePumpDownEstimate() As Single
@@ -110,12 +110,12 @@ Public MustInherit Class ASetpointValuePredictiveModel
         End If
 
         endEstimate = setpoint.Convert(endEstimate)
-        ' StartValue is overwritten in converted units and stays that way after this call.
-        StartValue = setpoint.Convert(StartValue)
+        ' The start is compared in converted units; StartValue itself stays in native units.
+        start = setpoint.Convert(StartValue)
 
         ' Approaching from above, the result never drops below the hardware setpoint. Approaching
         ' from below, it never rises above it.
-        If StartValue > shadowSetpoint.HardwareSetpoint Then
+        If start > shadowSetpoint.HardwareSetpoint Then
             If shadowSetpoint.Ramp > 0 Then
                 Dim Limit = shadowSetpoint.HardwareSetpoint
                 EndValue = System.Math.Max(Limit, endEstimate)
