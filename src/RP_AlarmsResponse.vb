@@ -29,17 +29,17 @@ Public Class RP_AlarmsResponse
                 ' warning, min alarm. Fewer fields throw before Save runs.
                 Dim ValueData() As String = requestSplit(1).Split(",")
 
-                limits.MaxWarning = ValueData(0)
-                limits.MaxAlarm = ValueData(1)
-                limits.MinWarning = ValueData(2)
-                limits.MinAlarm = ValueData(3)
+                limits.MaxWarning = Single.Parse(ValueData(0), Globalization.CultureInfo.InvariantCulture)
+                limits.MaxAlarm = Single.Parse(ValueData(1), Globalization.CultureInfo.InvariantCulture)
+                limits.MinWarning = Single.Parse(ValueData(2), Globalization.CultureInfo.InvariantCulture)
+                limits.MinAlarm = Single.Parse(ValueData(3), Globalization.CultureInfo.InvariantCulture)
 
                 limits.Save()
 
             End If
             ' Query and set both echo the current limits, in the same order the set reads
-            ' them.
-            response = String.Format("7:{0}{1}|{2}", ctrlrIndex, [cType], String.Join(",", New Object() {limits.MaxWarning, limits.MaxAlarm, limits.MinWarning, limits.MinAlarm}))
+            ' them, in the invariant culture as the set reads them.
+            response = String.Format(Globalization.CultureInfo.InvariantCulture, "7:{0}{1}|{2},{3},{4},{5}", ctrlrIndex, [cType], limits.MaxWarning, limits.MaxAlarm, limits.MinWarning, limits.MinAlarm)
 
         Else
             response = "0"

@@ -115,7 +115,7 @@ Public Class SPControl
             If _mIndex <> value Then
                 _mIndex = value
 
-                PropChanged("ModelIndex")
+                PropChanged("ModeIndex")
                 PropChanged("CurrentMode")
             End If
         End Set
@@ -344,7 +344,7 @@ Public Class SPControl
             SpVal = expr.Inverse(SpVal)
         End If
 
-        SystemStatusResponse.ControlsValues(SystemStatusIndex) = String.Join(",", {col.ToString, CurVal.ToString, SpVal.ToString, soak.ToString})
+        SystemStatusResponse.ControlsValues(SystemStatusIndex) = String.Join(",", {col.ToString, CurVal.ToString(Globalization.CultureInfo.InvariantCulture), SpVal.ToString(Globalization.CultureInfo.InvariantCulture), soak.ToString})
     End Sub
 
 #End Region
@@ -377,8 +377,9 @@ Public Class SPControl
             End If
 
             ' The field order here matches the order OnSet parses. The soak is given in
-            ' seconds and may be fractional.
-            controlResponse = String.Join(",", {spVal.ToString, ModeIndex.ToString, Ramp.ToString, Soak.TotalSeconds.ToString, If(IsAltitudeSpecial, "1", "0")})
+            ' seconds and may be fractional. Numbers use the invariant culture, so a decimal comma
+            ' never adds a field.
+            controlResponse = String.Join(",", {spVal.ToString(Globalization.CultureInfo.InvariantCulture), ModeIndex.ToString, Ramp.ToString(Globalization.CultureInfo.InvariantCulture), Soak.TotalSeconds.ToString(Globalization.CultureInfo.InvariantCulture), If(IsAltitudeSpecial, "1", "0")})
         End If
 
     End Sub
@@ -393,7 +394,7 @@ Public Class SPControl
                 'Update Altitude Status
                 Dim nAlt As Boolean = IsAltitudeSpecial
                 Dim tmpIndex As UInteger = nAlt
-                UInteger.TryParse(csArgs(4), tmpIndex)
+                If Not UInteger.TryParse(csArgs(4), tmpIndex) Then tmpIndex = nAlt
                 nAlt = tmpIndex <> 0
                 'This condition will manage the need to change the displayed native value when changing the altitude special state
                 If (nAlt <> IsAltitudeSpecial) Then
@@ -408,8 +409,10 @@ Public Class SPControl
                 IsAltitudeSpecial = nAlt
                 'Convert from presentation value to native value
                 Dim nSetpoint As Single = Setpoint
-                Single.TryParse(csArgs(0), nSetpoint)
-                If IsAltitudeSpecial Then
+                If Not Single.TryParse(csArgs(0), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, nSetpoint) Then
+                    ' TryParse writes 0 on failure, so an unreadable field keeps the setpoint.
+                    nSetpoint = Setpoint
+                ElseIf IsAltitudeSpecial Then
                     ' The incoming setpoint is in presentation units; in altitude mode it is
                     ' stored converted.
                     nSetpoint = UnitConverter.GetExpression(NativeUnits, "alt.(ft)").Convert(nSetpoint)
@@ -418,14 +421,14 @@ Public Class SPControl
                 Setpoint = nSetpoint
 
                 tmpIndex = ModeIndex
-                UInteger.TryParse(csArgs(1), tmpIndex)
+                If Not UInteger.TryParse(csArgs(1), tmpIndex) OrElse tmpIndex >= Modes.Length Then tmpIndex = ModeIndex
                 ModeIndex = tmpIndex
                 Dim tmpVal As Single = Ramp
-                Single.TryParse(csArgs(2), tmpVal)
+                If Not Single.TryParse(csArgs(2), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tmpVal) Then tmpVal = Ramp
                 Ramp = tmpVal
                 Dim tmp As Single
                 ' Soak changes only when the field parses; "90.5" gives 90.5 seconds.
-                If Single.TryParse(csArgs(3), tmp) Then
+                If Single.TryParse(csArgs(3), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tmp) Then
                     Soak = TimeSpan.FromSeconds(tmp)
                 End If
 
@@ -437,7 +440,7 @@ Public Class SPControl
                     ' A sixth field sets the tracked setpoint directly; otherwise it follows
                     ' CurrentValue.
                     tmpVal = HardwareSetpoint
-                    Single.TryParse(csArgs(5), tmpVal)
+                    If Not Single.TryParse(csArgs(5), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tmpVal) Then tmpVal = HardwareSetpoint
                     HardwareSetpoint = tmpVal
                 Else
                     HardwareSetpoint = CurrentValue

@@ -79,7 +79,7 @@ Friend Module PredictivePressureLookupTables
 
         ' Rows without exactly two comma-separated fields, or that fail to parse, are skipped.
         ' Rows keep file order, and the lookups need them sorted by time and by value in one
-        ' direction.
+        ' direction. Numbers are read in the invariant culture, whatever the machine's.
         Dim lookupStream As New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.Read)
         Dim lookupReader As New StreamReader(lookupStream)
         Dim outputList As New List(Of LookupChartTimeValue)
@@ -88,7 +88,7 @@ Friend Module PredictivePressureLookupTables
             Dim textline As String() = lookupReader.ReadLine.Split(",")
             If textline.Length = 2 Then
                 Try
-                    outputList.Add(New LookupChartTimeValue(Single.Parse(textline(0)), Single.Parse(textline(1))))
+                    outputList.Add(New LookupChartTimeValue(Single.Parse(textline(0), Globalization.CultureInfo.InvariantCulture), Single.Parse(textline(1), Globalization.CultureInfo.InvariantCulture)))
                 Catch ex As Exception
 
                 End Try

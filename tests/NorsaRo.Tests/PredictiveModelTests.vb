@@ -1,3 +1,4 @@
+Imports System.Threading
 Imports NorsaRo.PredictiveModels
 Imports Xunit
 
@@ -19,6 +20,25 @@ Public Class PredictiveModelTests
         rough = New RoughValuePredictiveModel With {.StartValue = 0.015, .EstimatedTime = TimeSpan.FromMinutes(10)}
         rough.GeneratePrediction()
         Assert.Equal(0.01, rough.EndValue, 5)
+    End Sub
+
+    <Fact>
+    Public Sub CurvesReadTheSameUnderADecimalCommaCulture()
+        Simulator.Start()
+        Dim culture = Globalization.CultureInfo.DefaultThreadCurrentCulture
+        Dim loaded As New ManualResetEventSlim()
+        Dim onLoaded As PredictivePressureLookupTables.OnInitializationEventHandler = AddressOf loaded.Set
+        AddHandler PredictivePressureLookupTables.OnInitialization, onLoaded
+        Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            PredictivePressureLookupTables.InitializeTables()
+            Assert.True(loaded.Wait(10000))
+        Finally
+            Globalization.CultureInfo.DefaultThreadCurrentCulture = culture
+            RemoveHandler PredictivePressureLookupTables.OnInitialization, onLoaded
+        End Try
+        ' The row "0.5,500" lies half a minute in.
+        Assert.Equal(TimeSpan.FromSeconds(30), PredictivePressureLookupTables.roughLookupCurve(1).time)
     End Sub
 
     <Fact>
