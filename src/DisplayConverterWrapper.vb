@@ -10,6 +10,8 @@ Public Class DisplayConverterWrapper
     Public Function Convert(values() As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IMultiValueConverter.Convert
         Dim val = values(0)
         Dim conv = values(1)
+        ' While the converter source is unresolved WPF passes UnsetValue, which is no converter.
+        If TypeOf conv IsNot IValueConverter Then Return Windows.DependencyProperty.UnsetValue
         Return CType(conv, IValueConverter).Convert(val, targetType, parameter, culture)
     End Function
 

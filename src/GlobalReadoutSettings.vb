@@ -13,7 +13,7 @@ Public Class GlobalReadoutSettings
     Private Shared Readouts As Dictionary(Of PLCDefinitions.GAUGEDEFINITIONS, GlobalReadoutSettings)
     Private Shared Sub DeSerializeControllers()
         If XMLSettingsLibrary.HasSettingsCategory("Readouts") Then
-            Readouts = New Dictionary(Of PLCDefinitions.GAUGEDEFINITIONS, GlobalReadoutSettings)
+            Dim loaded As New Dictionary(Of PLCDefinitions.GAUGEDEFINITIONS, GlobalReadoutSettings)
             Dim CategoricalSettingsSaveDocument As XMLSettingsLibrary.XDocumentSaveExtension = XMLSettingsLibrary.GetSettingsCategory("Readouts")
 
             ' Each child of the category root is one readout. A repeated ReadoutId throws, because
@@ -21,13 +21,15 @@ Public Class GlobalReadoutSettings
             For Each _rootNode As XElement In CategoricalSettingsSaveDocument.Document.Root.Elements()
                 Dim ser As New XmlSerializer(GetType(GlobalReadoutSettings))
                 Dim c As GlobalReadoutSettings = DirectCast(ser.Deserialize(_rootNode.CreateReader()), GlobalReadoutSettings)
-                Readouts.Add(c.ReadoutId, c)
+                loaded.Add(c.ReadoutId, c)
                 ' Each instance keeps its own element and the shared category document. Both are
                 ' assigned before Initialize runs.
                 c.RootNode = _rootNode
                 c.SaveDoc = CategoricalSettingsSaveDocument
                 c.Initialize()
             Next
+            ' Assigned only once every readout has loaded, so a failure is retried on next use.
+            Readouts = loaded
         Else
             BuildDefaultSettings()
         End If

@@ -98,8 +98,8 @@ Module UnitConverter
     Public Function GetAllUnits() As String()
         Dim tempSet As New HashSet(Of String)
         Dim tempLines() As String = GetUnitLines()
-        ' Starts at index 1, so the first line of the file is never read here.
-        For i As Integer = 1 To tempLines.Length - 1
+        ' Every line is a definition, as GetExpression reads them.
+        For i As Integer = 0 To tempLines.Length - 1
             Dim tempArr() As String = tempLines(i).Split(":"c)
             tempSet.Add(tempArr(0))
             tempSet.Add(tempArr(1))
@@ -110,11 +110,11 @@ Module UnitConverter
     Public Function FormatSF(singleInput As Single, intSF As Integer, Optional isEven As Boolean = False) As Single
 
         ' Log10 below needs a finite, non-zero value, so infinities are replaced by
-        ' Single.MaxValue and zero returns at once.
+        ' Single.MaxValue or Single.MinValue and zero returns at once.
         If Single.IsPositiveInfinity(singleInput) Then
             singleInput = Single.MaxValue
         ElseIf Single.IsNegativeInfinity(singleInput) Then
-            singleInput = Single.MaxValue
+            singleInput = Single.MinValue
         ElseIf singleInput.Equals(0.0F) Then
             Return 0
         End If
