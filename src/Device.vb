@@ -33,8 +33,6 @@ Public Class Device
 
         Friend Property Parent As Device
 
-        Friend Device As Object
-
         Friend Sub New(ByVal pName As String, ByVal pVal As String, dev As Device)
             _PropertyName = pName
             pValue = pVal

@@ -248,8 +248,6 @@ Public Class UnitConversionExpression
     Private _sourceUnit As String
     Private _targetUnit As String
 
-    Friend UnitConverter As Object
-
     ''' <summary>
     ''' Has no stages, so Convert and Inverse return the input; both units stay empty until
     ''' DefineIdentity sets them.

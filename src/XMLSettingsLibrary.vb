@@ -61,7 +61,6 @@ Public Module XMLSettingsLibrary
     Public Class XDocumentSaveExtension
         Public ReadOnly Property Document As XDocument
         Public ReadOnly Property Filename As String
-        Friend XMLSettingsLibrary As Object
 
         Public Sub Save()
             ' Writes the whole shared document back to the path it was loaded from or created at.
