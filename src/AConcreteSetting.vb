@@ -1,5 +1,4 @@
 Imports System.Xml.Serialization
-Imports XMLSettingsLibrary
 Imports System.Xml.Linq
 Imports System.IO
 

@@ -1,5 +1,4 @@
 Imports NorsaRo.PLCDefinitions
-Imports PLCDefinitions
 
 Public Class RP_GetConfig
     Implements IResponseProcessor
