@@ -11,7 +11,7 @@ Public Class GlobalReadoutSettings
     ''' first use.
     ''' </summary>
     Private Shared Readouts As Dictionary(Of PLCDefinitions.GAUGEDEFINITIONS, GlobalReadoutSettings)
-    Private Shared Sub DeSerializeControllers()
+    Private Shared Sub DeserializeReadouts()
         If XMLSettingsLibrary.HasSettingsCategory("Readouts") Then
             Dim loaded As New Dictionary(Of PLCDefinitions.GAUGEDEFINITIONS, GlobalReadoutSettings)
             Dim CategoricalSettingsSaveDocument As XMLSettingsLibrary.XDocumentSaveExtension = XMLSettingsLibrary.GetSettingsCategory("Readouts")
@@ -36,13 +36,13 @@ Public Class GlobalReadoutSettings
     End Sub
     Public Shared Function GetReadoutSettings() As GlobalReadoutSettings()
         If Readouts Is Nothing Then 'Deserialize on first access
-            DeSerializeControllers()
+            DeserializeReadouts()
         End If
         Return Readouts.Values.ToArray()
     End Function
     Public Shared Function GetReadoutSetting(id As PLCDefinitions.GAUGEDEFINITIONS) As GlobalReadoutSettings
         If Readouts Is Nothing Then 'Deserialize on first access
-            DeSerializeControllers()
+            DeserializeReadouts()
         End If
         ' An id that is not in the file throws KeyNotFoundException.
         Return Readouts(id)

@@ -79,16 +79,16 @@ Public Class GlobalUnitSettings
 
     End Function
     Public Shared Sub BuildDefaultSettings()
-        Dim roote As New XElement("Units")
+        Dim root As New XElement("Units")
         ' This is created before the loop because BuildDefaultSetting adds to it.
         UnitSettings = New Dictionary(Of String, GlobalUnitSettings)
         For Each s In UnitConverter.GetAllUnits()
-            roote.Add(BuildDefaultSetting(s))
+            root.Add(BuildDefaultSetting(s))
 
         Next
         ' The document exists only after the category is created. SaveDoc is therefore assigned
         ' afterwards, and Initialize runs last.
-        Dim saveDoc As XMLSettingsLibrary.XDocumentSaveExtension = XMLSettingsLibrary.CreateSettingsCategory("Units", New XDocument(roote))
+        Dim saveDoc As XMLSettingsLibrary.XDocumentSaveExtension = XMLSettingsLibrary.CreateSettingsCategory("Units", New XDocument(root))
         For Each s In UnitSettings.Values
             s.SaveDoc = saveDoc
             s.Initialize()

@@ -159,49 +159,49 @@ Module UnitConverter
             ' A line from unitFrom to unitTo is used as it stands: forward from field 2, inverse
             ' from field 3.
             If tempData(0).Equals(unitFrom) And tempData(1).Equals(unitTo) Then
-                Dim tempData1 As String() = tempData(2).Split(";"c)
-                Dim arr(tempData1.Count - 1) As UnitConversionExpression.ExpressionData
-                For i As Integer = 0 To tempData1.Count - 1
-                    arr(i) = UnitConversionExpression.ExpressionData.Parse(tempData1(i))
+                Dim forwardEntries As String() = tempData(2).Split(";"c)
+                Dim forward(forwardEntries.Count - 1) As UnitConversionExpression.ExpressionData
+                For i As Integer = 0 To forwardEntries.Count - 1
+                    forward(i) = UnitConversionExpression.ExpressionData.Parse(forwardEntries(i))
                 Next
 
-                Dim tempData2 As String() = tempData(3).Split(";"c)
-                Dim arr2(tempData2.Count - 1) As UnitConversionExpression.ExpressionData
-                For i As Integer = 0 To tempData2.Count - 1
-                    arr2(i) = UnitConversionExpression.ExpressionData.Parse(tempData2(i))
+                Dim inverseEntries As String() = tempData(3).Split(";"c)
+                Dim inverse(inverseEntries.Count - 1) As UnitConversionExpression.ExpressionData
+                For i As Integer = 0 To inverseEntries.Count - 1
+                    inverse(i) = UnitConversionExpression.ExpressionData.Parse(inverseEntries(i))
                 Next
 
-                Dim temp As New UnitConversionExpression(unitFrom, unitTo, arr, arr2)
-                AddConverter(unitFrom, unitTo, temp)
-                Return temp
+                Dim converter As New UnitConversionExpression(unitFrom, unitTo, forward, inverse)
+                AddConverter(unitFrom, unitTo, converter)
+                Return converter
             ElseIf tempData(1).Equals(unitFrom) Then
                 ' Here unitFrom is the target of the line, so the fields swap to go back to the
                 ' line's source before chaining on to unitTo. The first such line decides, and no
                 ' other line is tried if that chain throws.
-                Dim tempData1 As String() = tempData(3).Split(";"c)
-                Dim arr(tempData1.Count - 1) As UnitConversionExpression.ExpressionData
-                For i As Integer = 0 To tempData1.Count - 1
-                    arr(i) = UnitConversionExpression.ExpressionData.Parse(tempData1(i))
+                Dim forwardEntries As String() = tempData(3).Split(";"c)
+                Dim forward(forwardEntries.Count - 1) As UnitConversionExpression.ExpressionData
+                For i As Integer = 0 To forwardEntries.Count - 1
+                    forward(i) = UnitConversionExpression.ExpressionData.Parse(forwardEntries(i))
                 Next
 
-                Dim tempData2 As String() = tempData(2).Split(";"c)
-                Dim arr2(tempData2.Count - 1) As UnitConversionExpression.ExpressionData
-                For i As Integer = 0 To tempData2.Count - 1
-                    arr2(i) = UnitConversionExpression.ExpressionData.Parse(tempData2(i))
+                Dim inverseEntries As String() = tempData(2).Split(";"c)
+                Dim inverse(inverseEntries.Count - 1) As UnitConversionExpression.ExpressionData
+                For i As Integer = 0 To inverseEntries.Count - 1
+                    inverse(i) = UnitConversionExpression.ExpressionData.Parse(inverseEntries(i))
                 Next
 
-                Dim temp2 As New UnitConversionExpression(unitFrom, tempData(0), arr, arr2)
+                Dim converter As New UnitConversionExpression(unitFrom, tempData(0), forward, inverse)
                 ' When the line's source equals unitTo this returns the identity and Append adds
                 ' no stage. Example: with lines m:cm and m:km, cm to km becomes cm to m, then m to
                 ' km.
-                Dim temp3 As UnitConversionExpression = GetExpression(tempData(0), unitTo)
+                Dim onward As UnitConversionExpression = GetExpression(tempData(0), unitTo)
 
-                temp2.Append(temp3)
+                converter.Append(onward)
 
 
                 ' Cached only under the full pair asked for.
-                AddConverter(unitFrom, unitTo, temp2)
-                Return temp2
+                AddConverter(unitFrom, unitTo, converter)
+                Return converter
             End If
         Next
         Throw New InvalidUnitConversion(unitFrom, unitTo)

@@ -92,15 +92,15 @@ Public MustInherit Class ASetpointValuePredictiveModel
         Dim endEstimate As Single
         ' The identity conversion is used unless the setpoint is altitude-special. In that case
         ' the clamping is done in "alt.(ft)" units.
-        Dim setpoint As UnitConversionExpression = UnitConversionExpression.GetIdentity
+        Dim conversion As UnitConversionExpression = UnitConversionExpression.GetIdentity
 
         If shadowSetpoint.IsAltitudeSpecial Then
-            setpoint = UnitConverter.GetExpression(shadowSetpoint.NativeUnits, "alt.(ft)")
+            conversion = UnitConverter.GetExpression(shadowSetpoint.NativeUnits, "alt.(ft)")
         End If
 
         ' HardwareSetpoint is in converted units. The inverse maps it back to native units so it
         ' can be compared with StartValue.
-        Dim trueSetpoint = setpoint.Inverse(shadowSetpoint.HardwareSetpoint)
+        Dim trueSetpoint = conversion.Inverse(shadowSetpoint.HardwareSetpoint)
         If StartValue > trueSetpoint Then
             endEstimate = GeneratePumpDownEstimate()
         ElseIf StartValue < trueSetpoint Then
@@ -109,9 +109,9 @@ Public MustInherit Class ASetpointValuePredictiveModel
             endEstimate = StartValue
         End If
 
-        endEstimate = setpoint.Convert(endEstimate)
+        endEstimate = conversion.Convert(endEstimate)
         ' The start is compared in converted units; StartValue itself stays in native units.
-        start = setpoint.Convert(StartValue)
+        start = conversion.Convert(StartValue)
 
         ' Approaching from above, the result never drops below the hardware setpoint. Approaching
         ' from below, it never rises above it.
@@ -132,7 +132,7 @@ Public MustInherit Class ASetpointValuePredictiveModel
         End If
 
         ' Converts the clamped result back to native units.
-        EndValue = setpoint.Inverse(EndValue)
+        EndValue = conversion.Inverse(EndValue)
     End Sub
 End Class
 End Namespace
