@@ -72,7 +72,7 @@ Public Class ButtonControl
                 ColorStatus = SystemStates.COLORSTATES.SOLID_GREEN
                 ' ControlId is used as a bit flag: with ControlId 4 and Controls 1, this gives 5,
                 ' and turning off gives 5 And Not 4 = 1.
-                SystemStatusResponse.Controls = CType(SystemStatusResponse.Controls, UInt32) Or CType(ControlId, Int32)
+                SystemStatusResponse.Controls = SystemStatusResponse.Controls Or ControlId
                 deviceKeyConditional?.Acquire()
                 Return True
             Else
@@ -83,7 +83,7 @@ Public Class ButtonControl
                 GlobalDataManager.SystemOn = False
             End If
             ColorStatus = SystemStates.COLORSTATES.NONE
-            SystemStatusResponse.Controls = CType(SystemStatusResponse.Controls, UInt32) And Not CType(ControlId, Int32)
+            SystemStatusResponse.Controls = SystemStatusResponse.Controls And Not ControlId
             deviceKeyConditional?.Release()
             Return True
         End If
@@ -118,7 +118,7 @@ Public Class ButtonControl
 
     Dim _FriendlyName As String
     Public Sub New(ByVal uniqueId As PLCDefinitions.CONTROLSDEFINITIONS, ByVal fName As String, ByVal enabledCondition As ACondition)
-        MyBase.New(New HardwareComponentIdentifier(PLCDefinitions.PLCHARDWARETYPE.CONTROLS, CType(uniqueId, UInt32)))
+        MyBase.New(New HardwareComponentIdentifier(PLCDefinitions.PLCHARDWARETYPE.CONTROLS, uniqueId))
 
         ' The slot index is the number of configured control bits below this id's bit; with
         ' ControlsConfig 0b1011 and id 8 it is 2. The id must be a single flag bit for the loop to

@@ -76,16 +76,16 @@ Public Class Device
     Private Sub UpdateOnOff()
         If (IsOn) Then
             ' DeviceId is used as a bit flag in the Devices mask, set on and cleared off.
-            SystemStatusResponse.Devices = CType(SystemStatusResponse.Devices, UInt32) Or CType(DeviceId, Int32)
+            SystemStatusResponse.Devices = SystemStatusResponse.Devices Or DeviceId
         Else
-            SystemStatusResponse.Devices = CType(SystemStatusResponse.Devices, UInt32) And Not CType(DeviceId, Int32)
+            SystemStatusResponse.Devices = SystemStatusResponse.Devices And Not DeviceId
         End If
     End Sub
 
     Private Property SystemStatusIndex As UInt32
 
     Public Sub New(ByVal uId As PLCDefinitions.DEVICEDEFINITIONS, ByVal fName As String, ByVal devicePropertyTitles As String(), ByVal devicePropertyDefaults As String())
-        MyBase.New(New HardwareComponentIdentifier(PLCDefinitions.PLCHARDWARETYPE.DEVICES, CType(uId, UInt32)))
+        MyBase.New(New HardwareComponentIdentifier(PLCDefinitions.PLCHARDWARETYPE.DEVICES, uId))
         FriendlyName = fName
 
 
@@ -121,7 +121,7 @@ Public Class Device
 
     Private Sub PopulateGetConfigInformation(ByVal config As RP_GetConfig)
         Dim properties = From dProp In DeviceProperties Select dProp.PropertyName
-        config.DeviceConfig = CType(config.DeviceConfig, UInt32) Or DeviceId
+        config.DeviceConfig = config.DeviceConfig Or DeviceId
         ' Titles are comma-joined into this device's slot, e.g. {"Rate","Temp"} gives "Rate,Temp".
         config.DeviceProperties(SystemStatusIndex) = String.Join(",", properties.ToArray())
     End Sub

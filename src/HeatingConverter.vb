@@ -25,8 +25,7 @@ Public Class HeatingConverter
     End Function
 
     Public Overrides Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object
-        Dim str = CStr(value)
-        Return Single.Parse(str)
+        Return Single.Parse(CStr(value))
     End Function
 
     Public Overrides Function Clone() As ComponentBasedConverter

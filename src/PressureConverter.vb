@@ -38,7 +38,6 @@ Public Class PressureConverter
         ' Altitude values of ±1000 or more are divided by 1000 and given a K suffix. They show two
         ' decimals below 10K, one below 100K, and none above.
         If Units = "alt.(ft)" Then
-            Dim tmp = UnitConverter.FormatSF(sVal, 3, False)
             If sVal >= 1000 Or sVal <= -1000 Then
                 sVal /= 1000
                 Dim sVK = UnitConverter.FormatSF(sVal, 3, False)
@@ -53,7 +52,7 @@ Public Class PressureConverter
             End If
 
             ' Altitudes under 1000 are shown as whole numbers.
-            tmp = UnitConverter.FormatSF(sVal, 2, False)
+            Dim tmp = UnitConverter.FormatSF(sVal, 2, False)
             Return tmp.ToString("##0")
         Else
             ' Decimals shrink as the magnitude grows, so 0.5 gives "0.500", 5 gives "5.00" and 50

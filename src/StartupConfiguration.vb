@@ -185,8 +185,7 @@ Module StartupConfiguration
 		If tmpProc IsNot Nothing Then
 			' CloseMainWindow only asks the client to close. Kill is used when that request
 			' cannot be sent.
-			If tmpProc.CloseMainWindow() Then
-			Else
+			If Not tmpProc.CloseMainWindow() Then
 				tmpProc.Kill()
 			End If
 			DemoServerManager.EndConnection()

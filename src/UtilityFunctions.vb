@@ -23,9 +23,8 @@ Module UtilityFunctions
                                       Optional delay As Integer = 0)
 
         ' Make a binding to the Dependency Property
-        Dim b As Binding = BindingOperations.GetBinding(sourceObject, sourceDP)
         ' The path is the property's registered name, resolved against sourceObject.
-        b = New Binding(sourceDP.Name)
+        Dim b As Binding = New Binding(sourceDP.Name)
         b.Source = sourceObject
         ' BindingMode.Default takes the mode from the target property's metadata.
         b.Mode = mode

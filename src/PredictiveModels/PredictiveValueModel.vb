@@ -117,15 +117,13 @@ Public MustInherit Class ASetpointValuePredictiveModel
         ' from below, it never rises above it.
         If start > shadowSetpoint.HardwareSetpoint Then
             If shadowSetpoint.Ramp > 0 Then
-                Dim Limit = shadowSetpoint.HardwareSetpoint
-                EndValue = System.Math.Max(Limit, endEstimate)
+                EndValue = System.Math.Max(shadowSetpoint.HardwareSetpoint, endEstimate)
             Else
                 EndValue = System.Math.Max(endEstimate, shadowSetpoint.HardwareSetpoint)
             End If
         Else
             If shadowSetpoint.Ramp > 0 Then
-                Dim Limit = shadowSetpoint.HardwareSetpoint
-                EndValue = System.Math.Min(Limit, endEstimate)
+                EndValue = System.Math.Min(shadowSetpoint.HardwareSetpoint, endEstimate)
             Else
                 EndValue = System.Math.Min(endEstimate, shadowSetpoint.HardwareSetpoint)
             End If
