@@ -10,12 +10,12 @@ Public Class RP_AlarmsResponse
 
         ' The header's second part is an index followed by one type letter, so "3C" gives
         ' index 3 and type 'C'. An empty part throws in Substring.
-        Dim ctrlrIndex As UInteger = UInteger.Parse((requestHeader(1)).Substring(0, (requestHeader(1)).Count - 1))
-        Dim [cType] As Char = (requestHeader(1)).Last
+        Dim ctrlrIndex As UInteger = UInteger.Parse(requestHeader(1).Substring(0, requestHeader(1).Length - 1))
+        Dim typeLetter As Char = requestHeader(1).Last
         Dim response As String
         Dim limits As SettingsAlarmLimits = Nothing
         ' Any type other than C or R leaves limits as Nothing, and the reply becomes "0".
-        Select Case [cType]
+        Select Case typeLetter
             Case "C"c
                 limits = GlobalControllerSettings.GetControllerSetting(ctrlrIndex).AlarmLimits
             Case "R"c
@@ -39,7 +39,7 @@ Public Class RP_AlarmsResponse
             End If
             ' Query and set both echo the current limits, in the same order the set reads
             ' them, in the invariant culture as the set reads them.
-            response = String.Format(Globalization.CultureInfo.InvariantCulture, "7:{0}{1}|{2},{3},{4},{5}", ctrlrIndex, [cType], limits.MaxWarning, limits.MaxAlarm, limits.MinWarning, limits.MinAlarm)
+            response = String.Format(Globalization.CultureInfo.InvariantCulture, "7:{0}{1}|{2},{3},{4},{5}", ctrlrIndex, typeLetter, limits.MaxWarning, limits.MaxAlarm, limits.MinWarning, limits.MinAlarm)
 
         Else
             response = "0"

@@ -59,6 +59,5 @@ Public Class SettingsUnitInformation
         ' SourceUnit must be set, usually by deserialization, before Initialize.
         _Conversions = UnitConverter.GetConversionsFromBaseUnit(SourceUnit).ToArray()
         MyBase.Initialize()
-        Return
     End Sub
 End Class
