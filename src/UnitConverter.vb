@@ -136,9 +136,9 @@ Module UnitConverter
     End Function
 
     Private Function ExpressionFunc(expression As String, Value As Double) As Double
-        Dim e0 As New Expression(expression)
-        e0.Parameters("x") = Value
-        Return e0.Evaluate
+        Dim evaluator As New Expression(expression)
+        evaluator.Parameters("x") = Value
+        Return evaluator.Evaluate
     End Function
 
     ''' <summary>
@@ -325,17 +325,17 @@ Public Class UnitConversionExpression
     ''' entry in a stage covers the value, NaN included, the result is NaN.
     ''' </summary>
     Public Function Convert(sourceValue As Single) As Single
-        For Each info As ExpressionData() In expressionInformation
-            Dim flag As Boolean = False
-            For Each temp In info
-                If (sourceValue >= temp.minValue And sourceValue <= temp.maxValue) Then
-                    temp.expression.Parameters("x") = sourceValue
-                    sourceValue = temp.expression.Evaluate
-                    flag = True
+        For Each stage As ExpressionData() In expressionInformation
+            Dim matched As Boolean = False
+            For Each entry In stage
+                If (sourceValue >= entry.minValue And sourceValue <= entry.maxValue) Then
+                    entry.expression.Parameters("x") = sourceValue
+                    sourceValue = entry.expression.Evaluate
+                    matched = True
                     Exit For
                 End If
             Next
-            If flag = False Then
+            If matched = False Then
                 Return Single.NaN
             End If
         Next
@@ -353,17 +353,17 @@ Public Class UnitConversionExpression
     ''' Same rules as Convert, applied to the inverse stages.
     ''' </summary>
     Public Function Inverse(sourceValue As Single) As Single
-        For Each info As ExpressionData() In inverseExpressionInformation
-            Dim flag As Boolean = False
-            For Each temp In info
-                If (sourceValue >= temp.minValue And sourceValue <= temp.maxValue) Then
-                    temp.expression.Parameters("x") = sourceValue
-                    sourceValue = temp.expression.Evaluate
-                    flag = True
+        For Each stage As ExpressionData() In inverseExpressionInformation
+            Dim matched As Boolean = False
+            For Each entry In stage
+                If (sourceValue >= entry.minValue And sourceValue <= entry.maxValue) Then
+                    entry.expression.Parameters("x") = sourceValue
+                    sourceValue = entry.expression.Evaluate
+                    matched = True
                     Exit For
                 End If
             Next
-            If flag = False Then
+            If matched = False Then
                 Return Single.NaN
             End If
         Next
